@@ -330,6 +330,7 @@ Friend Class frmAccDatEnc
             RenvenixAcc = New RenvenixAccesoDato
 
             'Pasar los Datos para la Conexion
+            RenvenixAcc.PassConexion = sPassConexion
             RenvenixAcc.ArchivoConexion = txtRutaUDL.Text
 
             'Grabar Archivo de Conexion

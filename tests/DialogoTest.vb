@@ -1,0 +1,32 @@
+Imports System.Windows.Forms
+
+Public Class DialogoTest
+
+    ''' <summary>
+    ''' Under Xvfb: the dialog opens on a file with an old server, the server is changed and Aceptar
+    ''' pressed; the next Conectar() finds the file through the registry and reads it with the same key.
+    ''' </summary>
+    <Fact>
+    Public Sub AceptarGrabaArchivoYRuta()
+        Dim Archivo As String = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString() & ".Conexion")
+        Dim Registro As String = "SyveLor Prueba " & Guid.NewGuid().ToString()
+        Call New RenvenixAccesoDato With {.ArchivoConexion = Archivo, .PassConexion = "llave7"}.GrabarArchivo("viejo", BaseDato, Usuario, Clave)
+
+        Dim Reloj As New Timer With {.Interval = 100}
+        AddHandler Reloj.Tick, Sub()
+                                   Dim Dialogo As Form = Application.OpenForms.OfType(Of Form)().FirstOrDefault()
+                                   If Dialogo Is Nothing Then Return
+                                   Reloj.Stop()
+                                   Dialogo.Controls.Find("txtServidor", True)(0).Text = Nombre
+                                   CType(Dialogo.Controls.Find("cmdAceptar", True)(0), Button).PerformClick()
+                               End Sub
+        Reloj.Start()
+        Assert.True(New RenvenixAccesoDato With {.ArchivoConexion = Archivo, .PassConexion = "llave7", .RegistroAplicacion = Registro}.ConfigurarConexion())
+
+        Dim Acc As New RenvenixAccesoDato With {.PassConexion = "llave7", .RegistroAplicacion = Registro}
+        Assert.True(Acc.Conectar())
+        Assert.Equal(Nombre, Acc.Servidor)
+        Acc.CerrarConexion()
+    End Sub
+
+End Class
