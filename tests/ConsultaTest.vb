@@ -23,6 +23,7 @@ Public Class ConsultaTest
         Assert.Equal(4, Acc.GetMaxNumero("consulta", "id"))
         Assert.Equal(3, Acc.GetMaxNumero("consulta", "id", "grupo = 2"))
         Assert.Equal(2, Acc.Ejecutar("Update consulta Set grupo = 3 Where grupo = 1"))
+        Assert.ThrowsAny(Of Exception)(Function() Acc.GetTable("Select * From no_existe"))
         Acc.BorrarTabla("consulta")
         Acc.CerrarConexion()
     End Sub
