@@ -27,6 +27,7 @@ Public Class DialogoTest
         Assert.True(Acc.Conectar())
         Assert.Equal(Nombre, Acc.Servidor)
         Acc.CerrarConexion()
+        Microsoft.Win32.Registry.CurrentUser.DeleteSubKeyTree("Software\" & Registro)
     End Sub
 
 End Class
