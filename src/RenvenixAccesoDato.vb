@@ -690,9 +690,9 @@ Public Class RenvenixAccesoDato
 
 
         Select Case VarType(Value)
-            Case VariantType.Integer, VariantType.Long, VariantType.Double, VariantType.Byte, VariantType.Short
+            Case VariantType.Integer, VariantType.Long, VariantType.Byte, VariantType.Short
                 Resp = CStr(Value)
-            Case VariantType.Currency, VariantType.Decimal, VariantType.Single
+            Case VariantType.Currency, VariantType.Decimal, VariantType.Single, VariantType.Double
                 Resp = Fto.NumSQL(Value)
             Case VariantType.String, VariantType.Char
                 Resp = "'" & Replace(Value, "'", "''") & "'"
