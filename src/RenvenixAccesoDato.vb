@@ -16,7 +16,7 @@ Public Class RenvenixAccesoDato
     Private mvarMultipleActiveDataReader As Boolean
     Private mvarControlConcurrencia As Boolean
 
-    Private mvarPermiso As Boolean
+    Private mvarPermiso As New AutoResetEvent(False)
 
     Private mvarConexion As SqlConnection
     Private mvarTrans As SqlTransaction
@@ -600,14 +600,11 @@ Public Class RenvenixAccesoDato
 
     Private Sub InicioPermiso()
         If mvarControlConcurrencia = False Then Exit Sub
-        Do While Not mvarPermiso
-            Thread.Sleep(10)
-        Loop
-        mvarPermiso = False
+        mvarPermiso.WaitOne()
     End Sub
 
     Private Sub FinPermiso()
-        mvarPermiso = True
+        mvarPermiso.Set()
 
     End Sub
 
