@@ -65,13 +65,12 @@ Friend Class frmAccDatEnc
             End If
 
             'Llamar a la Caja de Dialogo
-            fldSave.ShowDialog()
+            ' Cancel leaves the path and any unsaved edits on screen as they were.
+            If fldSave.ShowDialog() <> Windows.Forms.DialogResult.OK Then Exit Sub
 
             'Verificar Si existe un Archivo para Cargarlos Datos
             txtRutaUDL.Text = fldSave.FileName
 
-            ' The dialog result is not checked. After Cancel, FileName keeps the path set above,
-            ' so that file is loaded again and any unsaved edits on screen are replaced.
             If txtRutaUDL.Text <> "" Then
                 'Guardar Ruta del Archivod de Conexion
                 Me.sArchivoConexion = txtRutaUDL.Text

@@ -3,8 +3,9 @@ Imports System.Windows.Forms
 Public Class DialogoTest
 
     ''' <summary>
-    ''' Under Xvfb: the dialog opens on a file with an old server, the server is changed and Aceptar
-    ''' pressed; the next Conectar() finds the file through the registry and reads it with the same key.
+    ''' Under Xvfb: the dialog opens on a file with an old server, the server is changed, the browse
+    ''' dialog cancelled and Aceptar pressed; the next Conectar() finds the file through the registry
+    ''' and reads it with the same key and the new server.
     ''' </summary>
     <Fact>
     Public Sub AceptarGrabaArchivoYRuta()
@@ -13,11 +14,17 @@ Public Class DialogoTest
         Call New RenvenixAccesoDato With {.ArchivoConexion = Archivo, .PassConexion = "llave7"}.GrabarArchivo("viejo", BaseDato, Usuario, Clave)
 
         Dim Reloj As New Timer With {.Interval = 100}
+        Dim Cierre As New Timer With {.Interval = 100}
+        AddHandler Cierre.Tick, Sub()
+                                    If Application.OpenForms.Count > 1 Then Cierre.Stop() : Application.OpenForms(1).Close()
+                                End Sub
         AddHandler Reloj.Tick, Sub()
                                    Dim Dialogo As Form = Application.OpenForms.OfType(Of Form)().FirstOrDefault()
                                    If Dialogo Is Nothing Then Return
                                    Reloj.Stop()
                                    Dialogo.Controls.Find("txtServidor", True)(0).Text = Nombre
+                                   Cierre.Start()
+                                   CType(Dialogo.Controls.Find("cmdBuscar", True)(0), Button).PerformClick()
                                    CType(Dialogo.Controls.Find("cmdAceptar", True)(0), Button).PerformClick()
                                End Sub
         Reloj.Start()
