@@ -408,6 +408,7 @@ Public Class RenvenixAccesoDato
             Else
                 If mvarConexion.State = ConnectionState.Open Then mvarConexion.Close()
             End If
+            mvarTrans = Nothing
 
             mvarConexion.ConnectionString = ParseConexion(Conexion, True)
             mvarConexion.Open()

@@ -49,6 +49,11 @@ Public Class ConsultaTest
         Acc.FinTrans(True)
         Assert.Equal(2, Acc.GetTable("Select id From transaccion").Rows(0)(0))
         Assert.Equal(1, Acc.GetTable("Select Count(*) From transaccion").Rows(0)(0))
+
+        Acc.IniTrans()
+        Acc.CerrarConexion()
+        Acc.Conectar(Nombre, BaseDato, Usuario, Clave)
+        Assert.Equal(1, Acc.GetTable("Select Count(*) From transaccion").Rows(0)(0))
         Acc.BorrarTabla("transaccion")
         Acc.CerrarConexion()
     End Sub
