@@ -136,7 +136,7 @@ Public Class RenvenixAccesoDato
     Public Function GrabarArchivo(ByVal Servidor As String, ByVal BaseDato As String, ByVal Usuario As String, ByVal Clave As String) As Boolean
         Dim Tmp As String
         Dim Encriptar As New RenvenixEncriptar
-        Dim ArchivoDest As FileStream
+        Dim ArchivoDest As FileStream = Nothing
         Dim BW As BinaryWriter
 
         GrabarArchivo = False
@@ -166,18 +166,18 @@ Public Class RenvenixAccesoDato
             BW = New BinaryWriter(ArchivoDest)
             BW.Write(Tmp)
 
-            ArchivoDest.Close()
-
             GrabarArchivo = True
 
         Catch ex As Exception
             Throw New ApplicationException("", ex)
+        Finally
+            If Not IsNothing(ArchivoDest) Then ArchivoDest.Close()
         End Try
 
     End Function
 
     Public Function LeerArchivo() As Boolean
-        Dim ArchivoDest As FileStream
+        Dim ArchivoDest As FileStream = Nothing
         Dim Tmp As String
         Dim Encriptar As New RenvenixEncriptar
         Dim y, z As Integer
@@ -206,7 +206,6 @@ Public Class RenvenixAccesoDato
 
                 Dim BR As New StreamReader(ArchivoDest)
                 Tmp = BR.ReadLine()
-                ArchivoDest.Close()
                 Tmp = SacarCarASCII(Tmp)
                 mvarStrConexion = Encriptar.DesEncriptarRenvenix(Tmp, mvarPassConexion, True)
             End If
@@ -255,6 +254,8 @@ Public Class RenvenixAccesoDato
 
         Catch ex As Exception
             Throw New Exception("", ex)
+        Finally
+            If Not IsNothing(ArchivoDest) Then ArchivoDest.Close()
         End Try
     End Function
     Private Sub LeerRutaArchivoConexion()
