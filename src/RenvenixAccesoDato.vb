@@ -296,7 +296,7 @@ Public Class RenvenixAccesoDato
             RegP.RegistroAplicacion = mvarRegApNombre
             RegP.GrabarRegApl("Acceso a Datos", "Ruta UDL", mvarArchivoConexion, True)
         Catch ex As Exception
-
+            Throw New ApplicationException("", ex)
         Finally
             RegP = Nothing
         End Try
@@ -394,7 +394,7 @@ Public Class RenvenixAccesoDato
             End If
 
         Catch ex As Exception
-
+            If Not mvarControlError Then Throw New ApplicationException("", ex)
         End Try
     End Function
 
