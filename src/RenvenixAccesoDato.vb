@@ -20,7 +20,7 @@ Public Class RenvenixAccesoDato
 
     Private mvarConexion As SqlConnection
     Private mvarTrans As SqlTransaction
-    Private mvarPerdirAccesoDato As Boolean
+    Private mvarPedirAccesoDato As Boolean
     Private mvarCommandTimeout As Integer = 60
 
     Private mvarArchivoConexion As String = ""
@@ -49,7 +49,7 @@ Public Class RenvenixAccesoDato
 
     Public WriteOnly Property PedirAccesoDato() As Boolean
         Set(ByVal Value As Boolean)
-            mvarPerdirAccesoDato = Value
+            mvarPedirAccesoDato = Value
         End Set
     End Property
 
