@@ -759,8 +759,7 @@ Public Class RenvenixAccesoDato
     End Function
 
     Public Function GetTrans() As SqlTransaction
-        Dim t As SqlTransaction = mvarTrans
-        Return t
+        Return mvarTrans
 
     End Function
 
