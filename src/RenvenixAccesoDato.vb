@@ -307,7 +307,7 @@ Public Class RenvenixAccesoDato
         Dim sCar As String = ""
         Dim i As Long
 
-        sDato = Trim(Replace(sDato, Chr(13) & Chr(10), ""))
+        sDato = Trim(Replace(sDato, vbCrLf, ""))
 
         For i = 1 To Len(sDato)
             If InStr(1, "0123456789ABCDEF", Mid(sDato, i, 1), vbBinaryCompare) Then
@@ -705,7 +705,7 @@ Public Class RenvenixAccesoDato
                 Resp = IIf(Value, "1", "0")
             Case VariantType.Null
                 Resp = "Null"
-            Case 8209
+            Case VariantType.Array Or VariantType.Byte
                 Resp = "@" & Campo
 
 
