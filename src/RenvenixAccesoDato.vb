@@ -474,7 +474,7 @@ Public Class RenvenixAccesoDato
 
     Private Function ParseCxString(ByVal Conexion As String) As String
         Dim CxStr As String
-        Dim Buscar As String
+        Dim Buscar As Integer
 
         CxStr = Conexion
         If mvarCxProveedor = TIPO_PROVEEDOR.tpSQLOLEDB Then
